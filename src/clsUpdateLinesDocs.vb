@@ -6,8 +6,8 @@ Imports IXVINOR_SBOClass
 ''' </summary>
 Public Class clsUpdateLinesDocs
     Inherits IXVINOR_SBOClass.clsExtensionBase
-    Private tempPath As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\SYMETIX_UPDDOCLINES"
-    Private logoPath As String = tempPath & "\LogoRightClick.jpg"
+    Private tempPath As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "SYMETIX_UPDDOCLINES")
+    Private logoPath As String = IO.Path.Combine(tempPath, "LogoRightClick.jpg")
     ''' <summary>
     ''' Shared and never reset, so grid form UIDs stay distinct for the whole process.
     ''' </summary>

@@ -1,0 +1,15 @@
+CREATE PROCEDURE SYMETIX_DIMAJ_spTransactionNotification
+(
+	IN object_type NVARCHAR(30),
+	IN transaction_type NCHAR(1),
+	IN num_of_cols_in_key INT,
+	IN list_of_key_cols_tab_del NVARCHAR(255),
+	IN list_of_cols_val_tab_del NVARCHAR(255)
+)
+LANGUAGE SQLSCRIPT
+AS
+BEGIN
+	-- Called once for each document whose lines were updated, before the commit.
+	-- Answer a non-zero error code and a message to refuse the update.
+	SELECT 0 AS "error", '' AS "error_message" FROM DUMMY;
+END;
