@@ -49,11 +49,12 @@ Public Module Program
 
     Private Sub Perform(app As SAPbouiCOM.Application, line As String, output As IO.TextWriter)
         Dim words As String() = line.Split({" "c}, 5)
+        If line.Trim() = "" Then Return
         If words(0) = "open" Then
             output.WriteLine(app.OpenDocument(words(1), CInt(words(2))).UniqueID)
             Return
         End If
-        If words.Length < 2 Then Return
+        If words.Length < 2 Then Throw New Exception("unknown action: " & line)
         Dim form As SAPbouiCOM.Form = app.Forms.Item(words(1))
         If form Is Nothing Then Throw New Exception("no open form " & words(1))
         Select Case words(0)

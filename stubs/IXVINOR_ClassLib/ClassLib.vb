@@ -25,11 +25,13 @@ Namespace IXVINOR_ClassLib
         End Function
         ''' <summary>XML without the white space between its tags.</summary>
         Public Shared Function StrCleanInnerXML(Xml As String, AddQuotes As Boolean) As String
-            Return Regex.Replace(Xml, ">\s+<", "><")
+            Xml = Regex.Replace(Xml, ">\s+<", "><")
+            Return If(AddQuotes, "'" & Xml & "'", Xml)
         End Function
-        ''' <summary>A number as SQL writes it, with a point.</summary>
+        ''' <summary>A number as SQL writes it: with a point where Invariant is set.</summary>
         Public Shared Function ValClean(Value As Object, AddQuotes As Boolean, Invariant As Boolean) As String
-            Return Convert.ToString(Value, CultureInfo.InvariantCulture)
+            Dim text As String = Convert.ToString(Value, If(Invariant, CultureInfo.InvariantCulture, CultureInfo.CurrentCulture))
+            Return If(AddQuotes, "'" & text & "'", text)
         End Function
         Public Shared Function LocalGetSetting(AppName As String, Section As String, Key As String, DefaultValue As String) As String
             Return GetSetting(AppName, Section, Key, DefaultValue)

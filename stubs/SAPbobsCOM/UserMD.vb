@@ -7,9 +7,6 @@ Namespace SAPbobsCOM
     Public Enum BoFieldTypes
         db_Alpha
         db_Memo
-        db_Numeric
-        db_Date
-        db_Float
     End Enum
     Public Enum BoUPTOptions
         bou_FullNone
@@ -73,7 +70,7 @@ Namespace SAPbobsCOM
         ''' </summary>
         Public Function Add() As Integer
             Dim id As String = TableID()
-            Dim sqlType As String = {"NVARCHAR(" & Size & ")", "TEXT", "INTEGER", "DATETIME", "REAL"}(Type)
+            Dim sqlType As String = {"NVARCHAR(" & Size & ")", "TEXT"}(Type)
             Dim tables As IEnumerable(Of String) = If(id = "INV1", Company.DocTables.Values.Select(Function(p) p & "1"), {id})
             Return comp.Attempt(Sub()
                                     For Each table As String In tables
@@ -82,7 +79,7 @@ Namespace SAPbobsCOM
                                     Next
                                     key = CInt(comp.Run("SELECT COALESCE(MAX(FieldID) + 1, 0) FROM CUFD WHERE TableID = @p0", id).Rows(0)(0))
                                     comp.Run("INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, SizeID, Dflt, ""NotNull"") VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)",
-                                             id, key, Name, Description, "AMNDB".Substring(Type, 1), Size, DefaultValue, If(Mandatory = BoYesNoEnum.tYES, "Y", "N"))
+                                             id, key, Name, Description, "AM".Substring(Type, 1), Size, DefaultValue, If(Mandatory = BoYesNoEnum.tYES, "Y", "N"))
                                     Dim index As Integer = 0
                                     For Each value As String() In ValidValues.All()
                                         comp.Run("INSERT INTO UFD1 (TableID, FieldID, IndexID, FldValue, Descr) VALUES (@p0, @p1, @p2, @p3, @p4)", id, key, index, value(0), value(1))

@@ -78,7 +78,7 @@ Namespace SAPbouiCOM
             Dim form As New Form(Me, "F_" & formCount, FormType)
             form.DataSources.DBDataSources.Add(New DBDataSource(Company, DocumentTables(FormType)))
             form.Items.Add("8", New EditText)
-            form.Items.Add("1", New Button With {.Caption = "OK"})
+            form.Items.Add("1", New Button)
             Forms.Add(form)
             form.LoadDocument("DocEntry", DocEntry)
             Return form

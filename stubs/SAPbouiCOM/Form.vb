@@ -49,7 +49,7 @@ Namespace SAPbouiCOM
                 Dim specific As XmlElement = element.SelectSingleNode("specific")
                 Dim caption As String = specific?.GetAttribute("caption")
                 Select Case element.GetAttribute("type")
-                    Case "4" : form.Items.Add(element.GetAttribute("uid"), New Button With {.Caption = caption})
+                    Case "4" : form.Items.Add(element.GetAttribute("uid"), New Button)
                     Case "8" : form.Items.Add(element.GetAttribute("uid"), New StaticText With {.Caption = caption})
                     Case "16" : form.Items.Add(element.GetAttribute("uid"), New EditText)
                     Case "121" : form.Items.Add(element.GetAttribute("uid"), New CheckBox With {.Caption = caption, .DataSource = form.DataSources.UserDataSources.Item(specific.SelectSingleNode("databind/@alias").Value)})
@@ -149,7 +149,6 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class Button
-        Public Property Caption As String
     End Class
     Public Class StaticText
         Public Property Caption As String
