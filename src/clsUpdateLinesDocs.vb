@@ -160,7 +160,7 @@ Public Class clsUpdateLinesDocs
                 If lRetCode <> 0 Then
                     LastErrorCode = lRetCode
                     LastErrorDesc = sbocomp.GetLastErrorDescription()
-                    LasrErrorSource = "Création champ SQL_FieldName"
+                    LasrErrorSource = "Création champ DI_PropName"
                     Return False
                 Else
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)

@@ -45,7 +45,7 @@ Public Class InstallTests
     End Sub
 
     <Fact>
-    Public Sub UnregisteredTableFailsWithItsSource()
+    Public Sub FailuresReportTheirSource()
         Dim db As String = EmptyCompany()
         Sql(db, "CREATE TABLE ""@SYMETIX_DIMAJ_DOCL"" (Code, Name);")
         Dim output As String = Start(db)
@@ -53,5 +53,8 @@ Public Class InstallTests
         Assert.Contains("LastErrorCode: -1", output)
         Assert.Contains("LastErrorDesc: SQLite error", output)
         Assert.Contains("LasrErrorSource: Création Table SYMETIX_DIMAJ_DOCL", output)
+        db = EmptyCompany()
+        Sql(db, "CREATE TABLE ""@SYMETIX_DIMAJ_DOCL"" (Code, Name, U_DI_PropName); INSERT INTO OUTB VALUES ('SYMETIX_DIMAJ_DOCL', 'Zones', 0);")
+        Assert.Contains("LasrErrorSource: Création champ DI_PropName", Start(db))
     End Sub
 End Class
