@@ -67,7 +67,7 @@ Namespace SAPbouiCOM
         End Function
         Friend Function RaiseDataLoad(form As Form, before As Boolean) As Boolean
             Dim bubble As Boolean = True
-            Dim info As New BusinessObjectInfo With {.FormUID = form.UniqueID, .FormTypeEx = form.TypeEx, .EventType = BoEventTypes.et_FORM_DATA_LOAD, .BeforeAction = before}
+            Dim info As New BusinessObjectInfo With {.FormUID = form.UniqueID, .EventType = BoEventTypes.et_FORM_DATA_LOAD, .BeforeAction = before}
             If Passes(BoEventTypes.et_FORM_DATA_LOAD, form.TypeEx) Then RaiseEvent FormDataEvent(info, bubble)
             Return bubble
         End Function
@@ -89,7 +89,7 @@ Namespace SAPbouiCOM
             Dim form As Form = Forms.Item(FormUID)
             If BeforeAction Then form.Select()
             Dim bubble As Boolean = True
-            Dim info As New ContextMenuInfo With {.FormUID = FormUID, .EventType = BoEventTypes.et_RIGHT_CLICK, .BeforeAction = BeforeAction}
+            Dim info As New ContextMenuInfo With {.FormUID = FormUID, .BeforeAction = BeforeAction}
             If Passes(BoEventTypes.et_RIGHT_CLICK, form.TypeEx) Then RaiseEvent RightClickEvent(info, bubble)
             Return bubble
         End Function
@@ -147,12 +147,10 @@ Namespace SAPbouiCOM
     End Class
     Public Class ContextMenuInfo
         Public Property FormUID As String
-        Public Property EventType As BoEventTypes
         Public Property BeforeAction As Boolean
     End Class
     Public Class BusinessObjectInfo
         Public Property FormUID As String
-        Public Property FormTypeEx As String
         Public Property EventType As BoEventTypes
         Public Property BeforeAction As Boolean
     End Class
