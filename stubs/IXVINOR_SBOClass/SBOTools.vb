@@ -143,17 +143,20 @@ Namespace IXVINOR_SBOClass
             Public Class Grid
                 ''' <summary>The combo's values from the query's first two columns (value, description).</summary>
                 Public Shared Sub LoadValidValuesByInLine(Column As SAPbouiCOM.ComboBoxColumn, Query As String, AddEmptyValue As Boolean)
-                    AddValues(Column, SboCompany.Run(Query), AddEmptyValue)
+                    Dim values As SAPbobsCOM.Recordset = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                    values.DoQuery(Query)
+                    AddValues(Column, values, AddEmptyValue)
                 End Sub
                 ''' <summary>The combo's values from the user field's valid values.</summary>
                 Public Shared Sub LoadUDFValidValuesByInLine(Column As SAPbouiCOM.ComboBoxColumn, TableID As String, AliasID As String, AddEmptyValue As Boolean)
-                    AddValues(Column, SboCompany.Run("SELECT V.FldValue, V.Descr FROM UFD1 V INNER JOIN CUFD F ON F.TableID = V.TableID AND F.FieldID = V.FieldID " &
-                                                     "WHERE F.TableID = @p0 AND F.AliasID = @p1 ORDER BY V.IndexID", TableID, AliasID), AddEmptyValue)
+                    Dim sboBob As SAPbobsCOM.SBObob = SboCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
+                    AddValues(Column, sboBob.GetFieldValidValues(TableID, "U_" & AliasID), AddEmptyValue)
                 End Sub
-                Private Shared Sub AddValues(Column As SAPbouiCOM.ComboBoxColumn, values As DataTable, AddEmptyValue As Boolean)
-                    For Each row As DataRow In values.Rows
-                        Column.ValidValues.Add(Convert.ToString(row(0)), Convert.ToString(row(1)))
-                    Next
+                Private Shared Sub AddValues(Column As SAPbouiCOM.ComboBoxColumn, values As SAPbobsCOM.Recordset, AddEmptyValue As Boolean)
+                    While Not values.EoF
+                        Column.ValidValues.Add(Convert.ToString(values.Fields.Item(0).Value), Convert.ToString(values.Fields.Item(1).Value))
+                        values.MoveNext()
+                    End While
                     If AddEmptyValue Then Column.ValidValues.Add("", "")
                 End Sub
             End Class
