@@ -650,12 +650,12 @@ Public Class clsUpdateLinesDocs
                     ' Tabledescriptions finds it by column UniqueID later.
                     sSQL += ", T1.""" & Tabledescriptions(sCol) & """ as """ & IXVINOR_ClassLib.Objets.StrClean(sCol.ToString, False) & """"
                 Next
-                sSQL += " from """ & "O" & TableName & """ T0 inner join """ & TableName & "1"" T1 on T0.""DocEntry""=T1.""DocEntry"" where T0.""DocNum""=" & frm1.Items.Item("tDocNum").Specific.String & " ORDER BY 3 ASC"
+                sSQL += " from """ & "O" & TableName & """ T0 inner join """ & TableName & "1"" T1 on T0.""DocEntry""=T1.""DocEntry"" where T0.""DocEntry""=" & Docentry & " ORDER BY 3 ASC"
                 oGrid.DataTable.ExecuteQuery(sSQL)
                 frm1.Settings.MatrixUID = "5"
                 frm1.Settings.Enabled = True
-                ' LineNum must stay in the DataTable because SaveDatas reads it. Non-configured
-                ' columns are read-only.
+                ' DocEntry and LineNum must stay in the DataTable because SaveDatas reads them.
+                ' Non-configured columns are read-only.
                 For Each oCol As SAPbouiCOM.GridColumn In oGrid.Columns
                     If oCol.UniqueID = "LineNum" OrElse
                         oCol.UniqueID = "DocEntry" Then
@@ -829,9 +829,9 @@ Public Class clsUpdateLinesDocs
                 If CType(oRecSet.Fields.Item(2).Value, String).ToString <> "" Then SQL_CHECK.Add(CType(oRecSet.Fields.Item(1).Value, String).ToString & " (" & CType(oRecSet.Fields.Item(0).Value, String).ToString & ")", CType(oRecSet.Fields.Item(2).Value, String).ToString)
                 oRecSet.MoveNext()
             End While
-            ' DocNum comes from the form text. CLng throws on non-numeric text, which ends in the
-            ' outer Catch.
-            oRecSet.DoQuery("Select ""ObjType"", ""DocEntry"" from ""O" & BaseTableName & """ where ""DocNum""=" & CLng(sboforms.Item(pformUID).Items.Item("tDocNum").Specific.String).ToString)
+            ' DocEntry comes from the grid's hidden DocEntry column, since a DocNum can repeat
+            ' across numbering series.
+            oRecSet.DoQuery("Select ""ObjType"", ""DocEntry"" from ""O" & BaseTableName & """ where ""DocEntry""=" & CLng(oGrid.DataTable.GetValue("DocEntry", 0)).ToString)
             If oRecSet.EoF Then
                 sboapp.MessageBox("Document introuvable",, "Ok")
                 Return False
@@ -920,8 +920,8 @@ Public Class clsUpdateLinesDocs
                     End Select
 
                     ' A row comes back only when the stored value already equals the grid value,
-                    ' so EoF means the field changed and must be written.
-                    oRecSet.DoQuery(CheckCmd & ID_Check & " = " & FieldUpd)
+                    ' or both are empty (NULL), so EoF means the field changed and must be written.
+                    oRecSet.DoQuery(CheckCmd & ID_Check & IIf(FieldUpd = "NULL", " IS NULL", " = " & FieldUpd))
                     If oRecSet.EoF Then
                         bModifOK = True
                         ' FieldUpd is kept as a ready SQL literal (quoted or NULL) because

@@ -56,10 +56,13 @@ Public Class SaveTests
     <Fact>
     Public Sub TargetsOfTheChangedLinesChangeToo()
         Dim db As String = Orders()
+        Sql(db, "ALTER TABLE RDR1 ADD COLUMN U_Livr DATE; ALTER TABLE DLN1 ADD COLUMN U_Livr DATE; ALTER TABLE INV1 ADD COLUMN U_Livr DATE; UPDATE DLN1 SET U_Livr = '2026-02-01';" &
+            "INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, SizeID) VALUES ('INV1', 3, 'Livr', 'Livraison', 'D', 8); INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (Code, Name, U_FormType, U_SQL_FieldName) VALUES ('L', 'L', '139', 'Livr');")
         OnOrder(db, "tick {grid} chTarget Y", "set {grid} 0 T cible", "press {grid} 1", "1")
         Assert.Equal("0=cible,1=,2=", Texts(db, "RDR1"))
         Assert.Equal("0=cible,1=", Texts(db, "DLN1"))
         Assert.Equal("0=cible", Texts(db, "INV1"))
+        Assert.Equal("2026-02-01", Sql(db, "SELECT U_Livr FROM DLN1 WHERE LineNum = 0;"))
     End Sub
 
     <Fact>
@@ -90,8 +93,20 @@ Public Class SaveTests
         Dim output As String = OnOrder(db, "set {grid} 0 T non", "press {grid} 1", "2", "show {grid}")
         Assert.Contains("mode fm_EDIT_MODE", output)
         Assert.Equal("0=,1=,2=", Texts(db, "RDR1"))
+        Sql(db, "UPDATE RDR1 SET ShipDate = NULL; INSERT INTO ""@SYMETIX_DIMAJ_DOCL"" (Code, Name, U_FormType, U_SQL_FieldName, U_DI_PropName) VALUES ('S', 'S', '139', 'ShipDate', 'ShipDate');")
         output = OnOrder(db, "set {grid} 1 T ", "press {grid} 1", "1")
         Assert.Equal("0=,1=,2=", Texts(db, "RDR1"))
         Assert.Contains("status: Mise à jour des lignes abandonnée : Aucune modifications.", output)
+    End Sub
+
+    <Fact>
+    Public Sub OnlyTheOpenedDocumentOfARepeatedDocNumIsShownAndSaved()
+        Dim db As String = Orders()
+        Sql(db, "INSERT INTO ORDR (DocEntry, DocNum) VALUES (2, 100); INSERT INTO RDR1 (DocEntry, LineNum, VisOrder, ItemCode, Quantity, OpenQty, LineStatus) VALUES (2, 0, 0, 'B1', 3, 3, 'O');")
+        Dim output As String = Start(db, "open 139 2", "rightclick F_1 SYMETIX_UPD_LINES-F_1", "show {grid}", "set {grid} 0 T deux", "press {grid} 1", "1")
+        Assert.Contains("row 0: 1 | B1 |", output)
+        Assert.DoesNotContain("row 1:", output)
+        Assert.Equal("deux", Sql(db, "SELECT U_Texte FROM RDR1 WHERE DocEntry = 2;"))
+        Assert.Equal("0=,1=,2=", Sql(db, "SELECT group_concat(LineNum || '=' || COALESCE(U_Texte, '')) FROM (SELECT * FROM RDR1 WHERE DocEntry = 1 ORDER BY LineNum);"))
     End Sub
 End Class
