@@ -474,6 +474,8 @@ Public Class clsUpdateLinesDocs
                         Data_BaseUpd_Line.MoveNext()
                     End While
                 End If
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(Data_BaseUpd_Line)
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(Data_BaseTest)
                 If bFind Then
                     If sboforms.Item(pevent.FormUID).Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE OrElse sboforms.Item(pevent.FormUID).Mode = SAPbouiCOM.BoFormMode.fm_PRINT_MODE Then
                         ' Anything but full authorisation 'F' leaves the entry disabled.
@@ -528,6 +530,7 @@ Public Class clsUpdateLinesDocs
     ''' form type or when no field is configured for it.
     ''' </summary>
     Private Sub LoadDatas(pParentFormUID As String)
+        Dim frm1 As SAPbouiCOM.Form = Nothing
         Try
             Dim frm As SAPbouiCOM.Form = sboforms.Item(pParentFormUID)
             Dim binding_Doc As SAPbouiCOM.DBDataSource = Nothing, typeo As String = String.Empty
@@ -623,7 +626,7 @@ Public Class clsUpdateLinesDocs
                 fcp.UniqueID = NewUID
                 sboapp.Forms.AddEx(fcp)
                 IXVINOR_SBOClass.SBOTools.FormLoadSettings(My.Application.Info.ProductName, NewUID, True, False, "")
-                Dim frm1 As SAPbouiCOM.Form = sboforms.Item(NewUID)
+                frm1 = sboforms.Item(NewUID)
                 frm1.AutoManaged = True
                 frm1.Freeze(True)
                 ' These user data sources carry what SaveDatas needs, since it receives only the
@@ -727,6 +730,7 @@ Public Class clsUpdateLinesDocs
                 frm1.EnableFormatSearch()
             End If
         Catch ex As Exception
+            If frm1 IsNot Nothing Then frm1.Freeze(False)
             sboapp.SetStatusBarMessage("clsUpdateLinesDocs.LoadDatas : " + ex.Message, SAPbouiCOM.BoMessageTime.bmt_Long, True)
         End Try
     End Sub
@@ -861,6 +865,7 @@ Public Class clsUpdateLinesDocs
                         ' Type.GetProperty is case-sensitive, so U_DI_PropName must match the
                         ' Document_Lines property name exactly.
                         VProperty = oDoc.Lines.GetType().GetProperty(DICHECK(cky))
+                        If VProperty Is Nothing Then Throw New MissingMemberException(DICHECK(cky))
                         UdfsProp.Add(cky, VProperty)
                     Catch ex As Exception
                         sboapp.MessageBox("Impossible de retrouver la propriété nommée " & DICHECK(cky) & " dans Document_Lines. Veuillez vérifier les paramètres.",, "Ok")
