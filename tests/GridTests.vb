@@ -1,4 +1,4 @@
-' Job 5: the edit grid opened for the right-clicked document.
+' The edit grid opened for the right-clicked document.
 Imports Xunit
 Imports IXVINOR_SBOClass
 

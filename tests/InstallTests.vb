@@ -1,4 +1,4 @@
-' Job 1: CheckInstall, run at the example's start.
+' CheckInstall, run at the example's start.
 Imports Xunit
 
 Public Class InstallTests

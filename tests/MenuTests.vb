@@ -1,4 +1,4 @@
-' Jobs 2, 3 and 4: event filters, the menu entry on each document, the right-click that enables it.
+' The event filters, the menu entry on each document, the right-click that enables it.
 Imports Xunit
 Imports IXVINOR_SBOClass
 Imports SAPbouiCOM

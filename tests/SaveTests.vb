@@ -1,4 +1,4 @@
-' Jobs 6 and 7: saving the grid, and closing it with pending edits.
+' Saving the grid, and closing it with pending edits.
 Imports Xunit
 Imports IXVINOR_SBOClass
 
