@@ -743,10 +743,9 @@ Public Class clsUpdateLinesDocs
     Private Function SaveDatas(pformUID As String, Optional pForceUpdate As Boolean = False) As Boolean
         Try
             ' TableName holds the three-letter code (RDR for ORDR). ParentTyp holds the parent
-            ' form type, which is what U_FormType is matched against, whatever the variable name
-            ' says.
+            ' form type, which is what U_FormType is matched against.
             Dim BaseTableName As String = sboforms.Item(pformUID).DataSources.UserDataSources.Item("TableName").ValueEx
-            Dim TargetTableName As String = sboforms.Item(pformUID).DataSources.UserDataSources.Item("ParentTyp").ValueEx
+            Dim ParentFormType As String = sboforms.Item(pformUID).DataSources.UserDataSources.Item("ParentTyp").ValueEx
             Dim bUseDI As Boolean = (sboforms.Item(pformUID).DataSources.UserDataSources.Item("UseDIAPI").ValueEx = "Y")
             Dim oGrid As SAPbouiCOM.Grid = sboforms.Item(pformUID).Items.Item("5").Specific
             ' ColTableVente and ColTableAchat are Shared and filled once per process. UpdateBases
@@ -805,7 +804,7 @@ Public Class clsUpdateLinesDocs
             ' read below.
             sboapp.SendKeys("{TAB}")
             oRecSet.DoQuery("Select  T2.""AliasID"", T2.""TypeID"",T1.""U_SQL_CHECK"", T2.""Descr"", T1.""Code""  from ""@SYMETIX_DIMAJ_DOCL"" T1 inner join CUFD T2 on UPPER(T1.""U_SQL_FieldName"") = UPPER(T2.""AliasID"") and ""TableID""='INV1' " &
-                                     "where T1.""U_FormType""='" & TargetTableName & "' and COALESCE(T1.""U_DI_PropName"",'')='' ")
+                                     "where T1.""U_FormType""='" & ParentFormType & "' and COALESCE(T1.""U_DI_PropName"",'')='' ")
             Dim DescrField As New Hashtable
             Dim Aliasfield As New Hashtable
             Dim SQL_CHECK As New Hashtable
@@ -821,7 +820,7 @@ Public Class clsUpdateLinesDocs
             Dim UseDIAPI As Boolean = False
             Dim DICHECK As New Hashtable
             oRecSet.DoQuery("Select T1.""U_SQL_FieldName"" , T1.""U_DI_PropName"", T1.""U_SQL_CHECK"", T1.""Code""  from ""@SYMETIX_DIMAJ_DOCL"" T1 " &
-                            "where T1.""U_FormType""='" & TargetTableName & "' and COALESCE(T1.""U_DI_PropName"",'')<>'' ")
+                            "where T1.""U_FormType""='" & ParentFormType & "' and COALESCE(T1.""U_DI_PropName"",'')<>'' ")
 
             While Not oRecSet.EoF
                 UseDIAPI = True
