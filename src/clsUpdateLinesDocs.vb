@@ -962,28 +962,28 @@ Public Class clsUpdateLinesDocs
                         Return False
                     End If
                 Else
-                    For Each FordNum As Integer In UpdateDirectCmdGroup.Keys
-                        For Each FkeyL As String In UpdateDirectCmdGroup(FordNum).Keys
-                            oRecSet.DoQuery(UpdateDirectCmdGroup(FordNum)(FkeyL))
+                    For Each LineNum As Integer In UpdateDirectCmdGroup.Keys
+                        For Each FkeyL As String In UpdateDirectCmdGroup(LineNum).Keys
+                            oRecSet.DoQuery(UpdateDirectCmdGroup(LineNum)(FkeyL))
                         Next
                     Next
                 End If
                 AddUpdatedDoc(ObjType, DocEntry)
-                For Each FordNum As Integer In UpdateCmdGroup.Keys
-                    For Each FkeyL As String In UpdateCmdGroup(FordNum).Keys
+                For Each LineNum As Integer In UpdateCmdGroup.Keys
+                    For Each FkeyL As String In UpdateCmdGroup(LineNum).Keys
                         ' Only fields without a DI_PropName cascade to linked documents. DI-API
                         ' fields change on this document alone.
                         If DICHECK.ContainsKey(FkeyL) Then Continue For
                         ' Cascades run after this document's own update, inside the same
                         ' transaction, one field and one line at a time.
-                        If bModifTarget Then UpdateTargets(BaseTableName, FkeyL, UpdateCmdGroup(FordNum)(FkeyL), DocEntry.ToString, FordNum.ToString)
-                        If bModifBase Then UpdateBases(BaseTableName, FkeyL, UpdateCmdGroup(FordNum)(FkeyL), DocEntry.ToString, FordNum.ToString, Aborded)
+                        If bModifTarget Then UpdateTargets(BaseTableName, FkeyL, UpdateCmdGroup(LineNum)(FkeyL), DocEntry.ToString, LineNum.ToString)
+                        If bModifBase Then UpdateBases(BaseTableName, FkeyL, UpdateCmdGroup(LineNum)(FkeyL), DocEntry.ToString, LineNum.ToString, Aborded)
                     Next
-                    Dim sErrorInfo As String = "Erreur lors de la mise à jour (Ligne " & FordNum.ToString & ")"
+                    Dim sErrorInfo As String = "Erreur lors de la mise à jour (Ligne " & LineNum.ToString & ")"
                     Dim boolErr As Boolean = False
                     For Each FkeyL As String In SQL_CHECK.Keys
                         CheckCmdVal = SQL_CHECK(FkeyL)
-                        CheckCmdVal = CheckCmdVal.Replace("$[DocEntry]", DocEntry.ToString).Replace("$[LineNum]", FordNum.ToString).Replace("$[User]", sbocomp.UserSignature.ToString)
+                        CheckCmdVal = CheckCmdVal.Replace("$[DocEntry]", DocEntry.ToString).Replace("$[LineNum]", LineNum.ToString).Replace("$[User]", sbocomp.UserSignature.ToString)
                         oRecSet.DoQuery(CheckCmdVal)
                         If Not oRecSet.EoF Then
                             sErrorInfo &= vbCrLf & "Zone """ & FkeyL & """ : " & CType(oRecSet.Fields.Item(0).Value, String).ToString
