@@ -1176,7 +1176,7 @@ Public Class clsUpdateLinesDocs
         Dim sSql As String
         Dim BaseTableName As String, BaseKey As String, BaseLine As String, BaseObjType As String
         Dim QTY As Double
-        Dim Base_Qty As Double
+        Dim Target_Qty As Double
 
         oRecSet.DoQuery("Select ""BaseType"", ""BaseEntry"", ""BaseLine"", ""Quantity"" from " & TargetTableName & "1 where ""DocEntry""='" & TargetKey & "' and ""LineNum""=" & TargetLine)
 
@@ -1184,7 +1184,7 @@ Public Class clsUpdateLinesDocs
             sSql = ""
             ' This is the quantity of the line being walked from. It is compared exactly, as a
             ' Double, with each base line.
-            Base_Qty = CType(oRecSet.Fields.Item(3).Value, Double)
+            Target_Qty = CType(oRecSet.Fields.Item(3).Value, Double)
             For Each Table As String In ColTable.Keys
                 If sSql <> "" Then sSql &= " Union "
                 ' Filtering on ObjType equal to BaseType keeps only the table the base line lives
@@ -1200,7 +1200,7 @@ Public Class clsUpdateLinesDocs
                 QTY = CType(oRecSet.Fields.Item(3).Value, Double)
                 Dim VisualLine As String = (oRecSet.Fields.Item(4).Value).ToString
                 BaseObjType = (oRecSet.Fields.Item(5).Value).ToString
-                If (QTY = Base_Qty) Then
+                If (QTY = Target_Qty) Then
                     AddUpdatedDoc(CType(BaseObjType, Integer), CType(BaseKey, Integer))
                     oUpdate.DoQuery("Update """ & BaseTableName & "1"" set """ & FieldName & """=" & fieldValue & " where  ""DocEntry""='" & BaseKey & "' and ""LineNum""=" & BaseLine)
                     UpdateBases(BaseTableName, FieldName, fieldValue, BaseKey, BaseLine, Aborded)
