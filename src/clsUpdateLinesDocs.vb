@@ -328,7 +328,7 @@ Public Class clsUpdateLinesDocs
             Dim bRightClick As Boolean = False
             Dim bItemPressed As Boolean = False
             Dim bDataLoad As Boolean = False
-            Dim binitClose As Boolean = False
+            Dim bFormClose As Boolean = False
             Dim oFilters As SAPbouiCOM.EventFilters = sboapp.GetFilter
             Dim oFilter As SAPbouiCOM.EventFilter
             For Each oFilter In oFilters
@@ -344,7 +344,7 @@ Public Class clsUpdateLinesDocs
                         bDataLoad = True
                     Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
                         DefineFormCloseFilter(oFilter)
-                        binitClose = True
+                        bFormClose = True
                 End Select
             Next
             If Not bDataLoad Then
@@ -356,7 +356,7 @@ Public Class clsUpdateLinesDocs
             If Not bItemPressed Then
                 DefineItemPressedFilter(oFilters.Add(SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED))
             End If
-            If Not binitClose Then
+            If Not bFormClose Then
                 DefineFormCloseFilter(oFilters.Add(SAPbouiCOM.BoEventTypes.et_FORM_CLOSE))
             End If
             sboapp.SetFilter(oFilters)
