@@ -818,7 +818,7 @@ Public Class clsUpdateLinesDocs
             End While
 
             Dim UseDIAPI As Boolean = False
-            Dim DICHECK As New Hashtable
+            Dim DIPropNames As New Hashtable
             oRecSet.DoQuery("Select T1.""U_SQL_FieldName"" , T1.""U_DI_PropName"", T1.""U_SQL_CHECK"", T1.""Code""  from ""@SYMETIX_DIMAJ_DOCL"" T1 " &
                             "where T1.""U_FormType""='" & ParentFormType & "' and COALESCE(T1.""U_DI_PropName"",'')<>'' ")
 
@@ -828,7 +828,7 @@ Public Class clsUpdateLinesDocs
                 ' DI-API fields carry the type marker AUTO. Their grid column, named by the
                 ' configuration Code, maps to the column named in U_SQL_FieldName.
                 Aliasfield.Add(CType(oRecSet.Fields.Item(0).Value, String).ToString, "AUTO")
-                DICHECK.Add(CType(oRecSet.Fields.Item(0).Value, String).ToString, CType(oRecSet.Fields.Item(1).Value, String).ToString)
+                DIPropNames.Add(CType(oRecSet.Fields.Item(0).Value, String).ToString, CType(oRecSet.Fields.Item(1).Value, String).ToString)
                 If CType(oRecSet.Fields.Item(2).Value, String).ToString <> "" Then SQL_CHECK.Add(CType(oRecSet.Fields.Item(1).Value, String).ToString & " (" & CType(oRecSet.Fields.Item(0).Value, String).ToString & ")", CType(oRecSet.Fields.Item(2).Value, String).ToString)
                 oRecSet.MoveNext()
             End While
@@ -845,7 +845,7 @@ Public Class clsUpdateLinesDocs
 
             Dim oDoc As SAPbobsCOM.Documents = Nothing
             Dim Mapping As New Dictionary(Of Integer, Integer)
-            Dim UdfsProp As New Dictionary(Of String, System.Reflection.PropertyInfo)
+            Dim DIProperties As New Dictionary(Of String, System.Reflection.PropertyInfo)
             If bUseDI Then
                 oDoc = sbocomp.GetBusinessObject(ObjType)
                 If Not oDoc.GetByKey(DocEntry) Then
@@ -858,16 +858,16 @@ Public Class clsUpdateLinesDocs
                     oDoc.Lines.SetCurrentLine(i)
                     Mapping.Add(oDoc.Lines.LineNum, i)
                 Next
-                For Each cky As String In DICHECK.Keys
+                For Each cky As String In DIPropNames.Keys
                     Dim VProperty As System.Reflection.PropertyInfo
                     Try
                         ' Type.GetProperty is case-sensitive, so U_DI_PropName must match the
                         ' Document_Lines property name exactly.
-                        VProperty = oDoc.Lines.GetType().GetProperty(DICHECK(cky))
-                        If VProperty Is Nothing Then Throw New MissingMemberException(DICHECK(cky))
-                        UdfsProp.Add(cky, VProperty)
+                        VProperty = oDoc.Lines.GetType().GetProperty(DIPropNames(cky))
+                        If VProperty Is Nothing Then Throw New MissingMemberException(DIPropNames(cky))
+                        DIProperties.Add(cky, VProperty)
                     Catch ex As Exception
-                        sboapp.MessageBox("Impossible de retrouver la propriété nommée " & DICHECK(cky) & " dans Document_Lines. Veuillez vérifier les paramètres.",, "Ok")
+                        sboapp.MessageBox("Impossible de retrouver la propriété nommée " & DIPropNames(cky) & " dans Document_Lines. Veuillez vérifier les paramètres.",, "Ok")
                         Return False
                     End Try
                 Next
@@ -933,11 +933,11 @@ Public Class clsUpdateLinesDocs
                         ' statements.
                         UpdateCmdGroup(LineNum).Add(cky, FieldUpd)
                         If bUseDI Then
-                            If DICHECK.ContainsKey(cky) Then
+                            If DIPropNames.ContainsKey(cky) Then
                                 ' In DI mode nothing is written here. Values go onto oDoc.Lines
                                 ' and are saved by the single oDoc.Update below. DI_PropName
                                 ' fields are set by reflection, and other UDFs through UserFields.
-                                UdfsProp(cky).SetValue(oDoc.Lines, CheckCmdVal, Nothing)
+                                DIProperties(cky).SetValue(oDoc.Lines, CheckCmdVal, Nothing)
                             Else
                                 oDoc.Lines.UserFields.Fields.Item(cky).Value = CheckCmdVal
                             End If
@@ -973,7 +973,7 @@ Public Class clsUpdateLinesDocs
                     For Each FkeyL As String In UpdateCmdGroup(LineNum).Keys
                         ' Only fields without a DI_PropName cascade to linked documents. DI-API
                         ' fields change on this document alone.
-                        If DICHECK.ContainsKey(FkeyL) Then Continue For
+                        If DIPropNames.ContainsKey(FkeyL) Then Continue For
                         ' Cascades run after this document's own update, inside the same
                         ' transaction, one field and one line at a time.
                         If bModifTarget Then UpdateTargets(BaseTableName, FkeyL, UpdateCmdGroup(LineNum)(FkeyL), DocEntry.ToString, LineNum.ToString)
