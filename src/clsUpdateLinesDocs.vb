@@ -378,8 +378,8 @@ Public Class clsUpdateLinesDocs
         ' loaded.
         Dim oFilterCod As SAPbobsCOM.Recordset = CType(sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge), SAPbobsCOM.SBObob).GetFieldValidValues("@SYMETIX_DIMAJ_DOCL", "U_FormType")
         While Not oFilterCod.EoF
-            If Not sParentType.Contains(CType(oFilterCod.Fields.Item(0).Value, String).ToString) Then
-                filter.AddEx(CType(oFilterCod.Fields.Item(0).Value, String).ToString)
+            If Not sParentType.Contains(CType(oFilterCod.Fields.Item(0).Value, String)) Then
+                filter.AddEx(CType(oFilterCod.Fields.Item(0).Value, String))
             End If
             oFilterCod.MoveNext()
         End While
@@ -420,7 +420,7 @@ Public Class clsUpdateLinesDocs
                 If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then
                     If pEvent.ItemUID = "1" Then
                         If sboforms.Item(pEvent.FormUID).Mode = SAPbouiCOM.BoFormMode.fm_EDIT_MODE Then
-                            If SaveDatas(pFormUID, False) <> False Then
+                            If SaveDatas(pFormUID, False) Then
                                 sboforms.Item(pEvent.FormUID).Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                             End If
                             ' Button 1 in edit mode saves and keeps the form open whatever the
@@ -455,7 +455,7 @@ Public Class clsUpdateLinesDocs
                 While Not Data_BaseUpd_Line.EoF
                     ' UDF fields are looked up in CUFD under TableID 'INV1', whatever the document
                     ' type.
-                    Data_BaseTest.DoQuery("Select 1 from CUFD where ""TableID""='INV1' and ""AliasID"" like ('" & IXVINOR_ClassLib.Objets.StrClean(CType(Data_BaseUpd_Line.Fields.Item(0).Value, String).ToString, False) & "')")
+                    Data_BaseTest.DoQuery("Select 1 from CUFD where ""TableID""='INV1' and ""AliasID"" like ('" & IXVINOR_ClassLib.Objets.StrClean(CType(Data_BaseUpd_Line.Fields.Item(0).Value, String), False) & "')")
                     If Not Data_BaseTest.EoF Then
                         bFind = True
                         Exit While
@@ -467,7 +467,7 @@ Public Class clsUpdateLinesDocs
                     ' has a column of that name.
                     Data_BaseUpd_Line.DoQuery("Select ""U_SQL_FieldName"" from ""@SYMETIX_DIMAJ_DOCL"" where ""U_FormType""='" & sboforms.Item(pevent.FormUID).TypeEx & "' and COALESCE(""U_DI_PropName"",'')<>''")
                     While Not Data_BaseUpd_Line.EoF
-                        If IXVINOR_ClassLib.ADOTools.ColumnExists(adocnSBO, sbocomp.CompanyDB, "INV1", CType(Data_BaseUpd_Line.Fields.Item(0).Value, String).ToString, sbocomp.DbServerType) Then
+                        If IXVINOR_ClassLib.ADOTools.ColumnExists(adocnSBO, sbocomp.CompanyDB, "INV1", CType(Data_BaseUpd_Line.Fields.Item(0).Value, String), sbocomp.DbServerType) Then
                             bFind = True
                             Exit While
                         End If
@@ -596,8 +596,8 @@ Public Class clsUpdateLinesDocs
                 "group by T2.""AliasID"", COALESCE(T1.""U_FieldDescr"",T2.""Descr""), T1.""Code""")
             Dim Tabledescriptions As New Hashtable, FieldDescr As New Hashtable
             While Not si_Data_Base.EoF
-                Tabledescriptions.Add(CType(si_Data_Base.Fields.Item(2).Value, String).ToString, "U_" & CType(si_Data_Base.Fields.Item(0).Value, String).ToString)
-                FieldDescr.Add("U_" & CType(si_Data_Base.Fields.Item(0).Value, String).ToString, CType(si_Data_Base.Fields.Item(1).Value, String).ToString)
+                Tabledescriptions.Add(CType(si_Data_Base.Fields.Item(2).Value, String), "U_" & CType(si_Data_Base.Fields.Item(0).Value, String))
+                FieldDescr.Add("U_" & CType(si_Data_Base.Fields.Item(0).Value, String), CType(si_Data_Base.Fields.Item(1).Value, String))
                 si_Data_Base.MoveNext()
             End While
             Dim UseDIAPI As Boolean = False
@@ -609,8 +609,8 @@ Public Class clsUpdateLinesDocs
                 "group by T1.""U_SQL_FieldName"", T1.""U_FieldDescr"", T1.""Code"" ")
             While Not si_Data_Base.EoF
                 UseDIAPI = True
-                Tabledescriptions.Add(CType(si_Data_Base.Fields.Item(2).Value, String).ToString, CType(si_Data_Base.Fields.Item(0).Value, String).ToString)
-                FieldDescr.Add(CType(si_Data_Base.Fields.Item(0).Value, String).ToString, CType(si_Data_Base.Fields.Item(1).Value, String).ToString)
+                Tabledescriptions.Add(CType(si_Data_Base.Fields.Item(2).Value, String), CType(si_Data_Base.Fields.Item(0).Value, String))
+                FieldDescr.Add(CType(si_Data_Base.Fields.Item(0).Value, String), CType(si_Data_Base.Fields.Item(1).Value, String))
                 si_Data_Base.MoveNext()
             End While
 
@@ -651,7 +651,7 @@ Public Class clsUpdateLinesDocs
                 For Each sCol In Tabledescriptions.Keys
                     ' Each configured column is aliased to its configuration Code, which is how
                     ' Tabledescriptions finds it by column UniqueID later.
-                    sSQL += ", T1.""" & Tabledescriptions(sCol) & """ as """ & IXVINOR_ClassLib.Objets.StrClean(sCol.ToString, False) & """"
+                    sSQL += ", T1.""" & Tabledescriptions(sCol) & """ as """ & IXVINOR_ClassLib.Objets.StrClean(sCol, False) & """"
                 Next
                 sSQL += " from """ & "O" & TableName & """ T0 inner join """ & TableName & "1"" T1 on T0.""DocEntry""=T1.""DocEntry"" where T0.""DocEntry""=" & Docentry & " ORDER BY 3 ASC"
                 oGrid.DataTable.ExecuteQuery(sSQL)
@@ -684,9 +684,9 @@ Public Class clsUpdateLinesDocs
                                 If si_Data_Base.Fields.Item(1).Value <> "" Then
                                     oCol.Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
                                     CType(oGrid.Columns.Item(oCol.UniqueID), SAPbouiCOM.ComboBoxColumn).DisplayType = SAPbouiCOM.BoComboDisplayType.cdt_Description
-                                    SBOTools.UI.Grid.LoadValidValuesByInLine(oGrid.Columns.Item(oCol.UniqueID), "SELECT ""Code"",""Name"" from ""@" & CType(si_Data_Base.Fields.Item(1).Value, String).ToString & """", False)
+                                    SBOTools.UI.Grid.LoadValidValuesByInLine(oGrid.Columns.Item(oCol.UniqueID), "SELECT ""Code"",""Name"" from ""@" & CType(si_Data_Base.Fields.Item(1).Value, String) & """", False)
                                     CType(oGrid.Columns.Item(oCol.UniqueID), SAPbouiCOM.ComboBoxColumn).ValidValues.Add("", "")
-                                ElseIf SBOTools.GetSelect("SELECT 1 FROM UFD1 WHERE ""TableID"" = 'INV1' and ""FieldID""= " & CType(si_Data_Base.Fields.Item(0).Value, String).ToString) = "1" Then
+                                ElseIf SBOTools.GetSelect("SELECT 1 FROM UFD1 WHERE ""TableID"" = 'INV1' and ""FieldID""= " & CType(si_Data_Base.Fields.Item(0).Value, String)) = "1" Then
                                     oCol.Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
                                     CType(oGrid.Columns.Item(oCol.UniqueID), SAPbouiCOM.ComboBoxColumn).DisplayType = SAPbouiCOM.BoComboDisplayType.cdt_Description
                                     SBOTools.UI.Grid.LoadUDFValidValuesByInLine(oGrid.Columns.Item(oCol.UniqueID), "INV1", Tabledescriptions(oCol.UniqueID).ToString.Substring(2), False)
@@ -704,7 +704,7 @@ Public Class clsUpdateLinesDocs
                     Dim iRow As Integer
                     For iRow = 0 To oGrid.Rows.Count - 1
                         Dim index As Integer = oGrid.GetDataTableRowIndex(iRow)
-                        If CType(oGrid.DataTable.GetValue("LineStatus", index), String).ToString = "C" Then
+                        If CType(oGrid.DataTable.GetValue("LineStatus", index), String) = "C" Then
                             Dim iCol As Integer
                             ' Columns to lock are collected once, on the first closed line, and
                             ' reused for the others.
@@ -809,11 +809,11 @@ Public Class clsUpdateLinesDocs
             Dim Aliasfield As New Hashtable
             Dim SQL_CHECK As New Hashtable
             While Not oRecSet.EoF
-                DescrField.Add(CType(oRecSet.Fields.Item(4).Value, String).ToString, "U_" & CType(oRecSet.Fields.Item(0).Value, String).ToString)
-                Aliasfield.Add("U_" & CType(oRecSet.Fields.Item(0).Value, String).ToString, CType(oRecSet.Fields.Item(1).Value, String).ToString)
+                DescrField.Add(CType(oRecSet.Fields.Item(4).Value, String), "U_" & CType(oRecSet.Fields.Item(0).Value, String))
+                Aliasfield.Add("U_" & CType(oRecSet.Fields.Item(0).Value, String), CType(oRecSet.Fields.Item(1).Value, String))
                 ' Check keys read "Description (U_Alias)" and appear as-is in the rejection
                 ' message.
-                If CType(oRecSet.Fields.Item(2).Value, String).ToString <> "" Then SQL_CHECK.Add(CType(oRecSet.Fields.Item(3).Value, String).ToString & " (U_" & CType(oRecSet.Fields.Item(0).Value, String).ToString & ")", CType(oRecSet.Fields.Item(2).Value, String).ToString)
+                If CType(oRecSet.Fields.Item(2).Value, String) <> "" Then SQL_CHECK.Add(CType(oRecSet.Fields.Item(3).Value, String) & " (U_" & CType(oRecSet.Fields.Item(0).Value, String) & ")", CType(oRecSet.Fields.Item(2).Value, String))
                 oRecSet.MoveNext()
             End While
 
@@ -824,12 +824,12 @@ Public Class clsUpdateLinesDocs
 
             While Not oRecSet.EoF
                 UseDIAPI = True
-                DescrField.Add(CType(oRecSet.Fields.Item(3).Value, String).ToString, CType(oRecSet.Fields.Item(0).Value, String).ToString)
+                DescrField.Add(CType(oRecSet.Fields.Item(3).Value, String), CType(oRecSet.Fields.Item(0).Value, String))
                 ' DI-API fields carry the type marker AUTO. Their grid column, named by the
                 ' configuration Code, maps to the column named in U_SQL_FieldName.
-                Aliasfield.Add(CType(oRecSet.Fields.Item(0).Value, String).ToString, "AUTO")
-                DIPropNames.Add(CType(oRecSet.Fields.Item(0).Value, String).ToString, CType(oRecSet.Fields.Item(1).Value, String).ToString)
-                If CType(oRecSet.Fields.Item(2).Value, String).ToString <> "" Then SQL_CHECK.Add(CType(oRecSet.Fields.Item(1).Value, String).ToString & " (" & CType(oRecSet.Fields.Item(0).Value, String).ToString & ")", CType(oRecSet.Fields.Item(2).Value, String).ToString)
+                Aliasfield.Add(CType(oRecSet.Fields.Item(0).Value, String), "AUTO")
+                DIPropNames.Add(CType(oRecSet.Fields.Item(0).Value, String), CType(oRecSet.Fields.Item(1).Value, String))
+                If CType(oRecSet.Fields.Item(2).Value, String) <> "" Then SQL_CHECK.Add(CType(oRecSet.Fields.Item(1).Value, String) & " (" & CType(oRecSet.Fields.Item(0).Value, String) & ")", CType(oRecSet.Fields.Item(2).Value, String))
                 oRecSet.MoveNext()
             End While
             ' DocEntry comes from the grid's hidden DocEntry column, since a DocNum can repeat
@@ -986,7 +986,7 @@ Public Class clsUpdateLinesDocs
                         CheckCmdVal = CheckCmdVal.Replace("$[DocEntry]", DocEntry.ToString).Replace("$[LineNum]", LineNum.ToString).Replace("$[User]", sbocomp.UserSignature.ToString)
                         oRecSet.DoQuery(CheckCmdVal)
                         If Not oRecSet.EoF Then
-                            sErrorInfo &= vbCrLf & "Zone """ & FkeyL & """ : " & CType(oRecSet.Fields.Item(0).Value, String).ToString
+                            sErrorInfo &= vbCrLf & "Zone """ & FkeyL & """ : " & CType(oRecSet.Fields.Item(0).Value, String)
                             boolErr = True
                         End If
                     Next
