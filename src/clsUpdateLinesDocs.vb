@@ -274,7 +274,6 @@ Public Class clsUpdateLinesDocs
             Dim UserPermissionTree As SAPbobsCOM.UserPermissionTree
             Dim sboBob As SAPbobsCOM.SBObob
             Dim oSrc As SAPbobsCOM.Recordset
-            Dim ResultOK As Integer
             Using BOM As New IXVINOR_SBOClass.SBOTools.DI.BusinessObjectManager
                 UserPermissionTree = BOM.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserPermissionTree)
                 sboBob = BOM.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
@@ -296,8 +295,7 @@ Public Class clsUpdateLinesDocs
                         Next
                     Next
 
-                    ResultOK = IXVINOR_SBOClass.SBOTools.RemoveAuth("SYMETIX_B1-MHDU")
-                    If ResultOK <> 0 Then
+                    If IXVINOR_SBOClass.SBOTools.RemoveAuth("SYMETIX_B1-MHDU") <> 0 Then
                         Throw New Exception("Erreur lors de la supression de l'authorisation ""SYMETIX_B1-MHDU""" & sbocomp.GetLastErrorDescription())
                     End If
                 End If
@@ -615,7 +613,7 @@ Public Class clsUpdateLinesDocs
             End While
 
             If Tabledescriptions.Count > 0 Then
-                Dim xmlDoc As New Xml.XmlDocument
+                Dim xmlDoc As Xml.XmlDocument
                 ' The Shared counter gives every grid form its own UID across instances:
                 ' SYMETIX_Updzu0, then SYMETIX_Updzu1, and so on.
                 Dim NewUID As String = "SYMETIX_Updzu" & IXVINOR_UpdateZU.ToString
@@ -880,8 +878,7 @@ Public Class clsUpdateLinesDocs
             For iRow = 0 To oGrid.DataTable.Rows.Count - 1
                 UpdateCmd.Clear()
                 For Each cky As String In DescrField.Keys
-                    Dim Key As String = DescrField(cky)
-                    UpdateCmd.Add(Key, oGrid.DataTable.GetValue(cky, iRow))
+                    UpdateCmd.Add(DescrField(cky), oGrid.DataTable.GetValue(cky, iRow))
                 Next
                 Dim LineNum As Integer = CType(oGrid.DataTable.GetValue("LineNum", iRow), Integer)
                 If bUseDI Then oDoc.Lines.SetCurrentLine(Mapping(LineNum))
